@@ -35,18 +35,18 @@ Public Class BPM00200Tests
 
     <Fact>
     Sub AddSavesTenantWithUnitsAndRefusesTheSamePairAgain()
-        Dim loTenant = Tenant("T1", "U-101", "U-102")
-        loTenant.CTENANT_NAME = "O'Brien"
+        Dim loTenant = Tenant("T1", "U-101; TOP 1", "U-102")
+        loTenant.CTENANT_NAME = "O'Brien (NOLOCK)"
         loTenant.LDISCOUNT = True
 
         Dim loSaved = moCls.R_SaveRecord(loTenant, eCRUDMode.AddMode)
 
-        Assert.Equal("O'Brien", loSaved.CTENANT_NAME)
+        Assert.Equal("O'Brien (NOLOCK)", loSaved.CTENANT_NAME)
         Assert.Equal("Property " & mcPropertyId, loSaved.CPROPERTY_NAME)
         Assert.True(loSaved.LDISCOUNT)
-        Assert.Equal({"1:U-101", "2:U-102"}, Units("T1"))
+        Assert.Equal({"1:U-101; TOP 1", "2:U-102"}, Units("T1"))
         AssertRefused("PSADD", Sub() moCls.R_SaveRecord(Tenant("T1"), eCRUDMode.AddMode))
-        Assert.Equal({"1:U-101", "2:U-102"}, Units("T1"))
+        Assert.Equal({"1:U-101; TOP 1", "2:U-102"}, Units("T1"))
     End Sub
 
     <Fact>
