@@ -32,9 +32,8 @@ Namespace R_BackEnd
         ''' </summary>
         Public Function SqlExecObjectQuery(Of T)(pcQuery As String, poConn As DbConnection, plClose As Boolean) As List(Of T)
             Dim loResult As New List(Of T)
-            Using loCommand = GetCommand(pcQuery, 0)
+            Using loCommand = GetCommand(ToPostgres(pcQuery), 0)
                 loCommand.Connection = poConn
-                loCommand.CommandText = ToPostgres(pcQuery)
                 Using loReader = loCommand.ExecuteReader()
                     While loReader.Read()
                         If Type.GetTypeCode(GetType(T)) <> TypeCode.Object Then
