@@ -47,7 +47,7 @@ Public Class BPM00200CLS
 
                     ' This call runs only when the check above found no open transaction, so a
                     ' tenant in use is never passed to the DELETE action.
-                    lcQuery = String.Format("EXEC RSP_BP_MAINTAIN_TENANT '" + EscapeSql(.CPROPERTY_ID) + "', " +
+                    lcQuery = "EXEC RSP_BP_MAINTAIN_TENANT '" + EscapeSql(.CPROPERTY_ID) + "', " +
                                                           " '" + EscapeSql(.CTENANT_ID) + "', " +
                                                           " '" + EscapeSql(.CTENANT_NAME) + "', " +
                                                           " '" + EscapeSql(.CID_NO) + "', " +
@@ -57,7 +57,7 @@ Public Class BPM00200CLS
                                                           " '" + EscapeSql(.CPHONE_NO2) + "', " +
                                                           " '" + EscapeSql(.CEMAIL_ADDRESS) + "', " +
                                                           " '" + EscapeSql(.CUSER_ID) + "', " +
-                                                          "'DELETE' ")
+                                                          "'DELETE' "
 
                     loDb.SqlExecNonQuery(lcQuery, loConn, True, 0)
                 End If
@@ -174,7 +174,7 @@ Public Class BPM00200CLS
                                     ' Sequence numbers follow list order and start at 1, for
                                     ' example three units get 1, 2 and 3. Each row ends with a
                                     ' comma.
-                                    lcQuery = lcQuery + String.Format(" ('{0}','{1}'," & liSequence & ",'{2}','{3}','{4}','{5}','{6}','{7}'),", EscapeSql(loData.CPROPERTY_ID), EscapeSql(loData.CTENANT_ID), EscapeSql(loData.CBUILDING_NAME), EscapeSql(loData.CFLOOR_NAME), EscapeSql(loData.CUNIT_ID), EscapeSql(loData.CUNIT_TYPE_NAME), EscapeSql(loData.CAGGREEMENT_NO), EscapeSql(loData.CAGGREEMENT_STATUS))
+                                    lcQuery = lcQuery + String.Format(" ('{0}','{1}'," & liSequence & ",N'{2}',N'{3}',N'{4}',N'{5}',N'{6}',N'{7}'),", EscapeSql(loData.CPROPERTY_ID), EscapeSql(loData.CTENANT_ID), EscapeSql(loData.CBUILDING_NAME), EscapeSql(loData.CFLOOR_NAME), EscapeSql(loData.CUNIT_ID), EscapeSql(loData.CUNIT_TYPE_NAME), EscapeSql(loData.CAGGREEMENT_NO), EscapeSql(loData.CAGGREEMENT_STATUS))
                                 Else
                                     ' A Nothing entry ends the list, and any entries after it are
                                     ' not sent.
@@ -209,7 +209,7 @@ Public Class BPM00200CLS
 
                         For Each loData In .OTENANT_PROPERTY_LIST
                             If loData IsNot Nothing Then
-                                lcQuery = lcQuery + String.Format(" ('{0}','{1}'," & liSequence & ",'{2}','{3}','{4}','{5}','{6}','{7}'),", EscapeSql(loData.CPROPERTY_ID), EscapeSql(loData.CTENANT_ID), EscapeSql(loData.CBUILDING_NAME), EscapeSql(loData.CFLOOR_NAME), EscapeSql(loData.CUNIT_ID), EscapeSql(loData.CUNIT_TYPE_NAME), EscapeSql(loData.CAGGREEMENT_NO), EscapeSql(loData.CAGGREEMENT_STATUS))
+                                lcQuery = lcQuery + String.Format(" ('{0}','{1}'," & liSequence & ",N'{2}',N'{3}',N'{4}',N'{5}',N'{6}',N'{7}'),", EscapeSql(loData.CPROPERTY_ID), EscapeSql(loData.CTENANT_ID), EscapeSql(loData.CBUILDING_NAME), EscapeSql(loData.CFLOOR_NAME), EscapeSql(loData.CUNIT_ID), EscapeSql(loData.CUNIT_TYPE_NAME), EscapeSql(loData.CAGGREEMENT_NO), EscapeSql(loData.CAGGREEMENT_STATUS))
                             Else
                                 Exit For
                             End If

@@ -146,7 +146,7 @@ Public Class BPM00201CLS
 
                     ' Placeholder {9} appears twice, so the requesting user is recorded as
                     ' both creator and last updater.
-                    lcQuery += " ('{0}','{1}','{2}','{3}','{4}','{5}','{6}','{7}','{8}','{9}',@DATENOW,'{9}',@DATENOW) "
+                    lcQuery += " ('{0}','{1}','{2}',N'{3}',N'{4}',N'{5}',N'{6}',N'{7}',N'{8}',N'{9}',@DATENOW,N'{9}',@DATENOW) "
 
                     lcQuery = String.Format(lcQuery, EscapeSql(.CPROPERTY_ID), EscapeSql(.CTENANT_ID), EscapeSql(.CSEQ_NO), EscapeSql(.CBUILDING_NAME), EscapeSql(.CFLOOR_NAME), EscapeSql(.CUNIT_NAME), EscapeSql(.CUNIT_TYPE), EscapeSql(.CAGGREEMENT_NO), EscapeSql(.CAGGREEMENT_STATUS), EscapeSql(.CUSER_ID))
 

@@ -70,13 +70,13 @@ Namespace R_BackEnd
         End Function
 
         ''' <summary>
-        ''' Rewrites the SQL Server forms in use, leaving string literals as they are: (NOLOCK) and
-        ''' TOP n dropped; DECLARE @v TYPE = f(...) dropped and f(...) put in place of @v; DECLARE
+        ''' Rewrites the SQL Server forms in use, leaving string literals as they are: (NOLOCK), TOP n
+        ''' and the N of N'..' dropped; DECLARE @v TYPE = f(...) dropped and f(...) put in place of @v; DECLARE
         ''' @L AS T with its INSERT INTO @L VALUES rows; dropped and ARRAY[rows]::T[] put in place
         ''' of @L; EXEC name args to CALL name(args).
         ''' </summary>
         Public Shared Function ToPostgres(pcQuery As String) As String
-            Dim lcQuery = ReplaceOutsideLiterals(pcQuery, "\(NOLOCK\)|\bTOP\s+\d+\b", "")
+            Dim lcQuery = ReplaceOutsideLiterals(pcQuery, "\(NOLOCK\)|\bTOP\s+\d+\b|\bN(?=')", "")
             Dim loMatch = Regex.Match(lcQuery, "^\s*DECLARE\s+@(\w+)\s+\w+\s*=\s*([\w.]+\s*\((?:[^()']|" & LITERAL & ")*\))", RegexOptions.IgnoreCase)
             If loMatch.Success Then
                 lcQuery = ReplaceOutsideLiterals(lcQuery.Substring(loMatch.Length), "@" & loMatch.Groups(1).Value & "\b", loMatch.Groups(2).Value)
