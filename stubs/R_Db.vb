@@ -71,9 +71,9 @@ Namespace R_BackEnd
 
         ''' <summary>
         ''' Rewrites the SQL Server forms in use, leaving string literals as they are: (NOLOCK), TOP n
-        ''' and the N of N'..' dropped; DECLARE @v TYPE = f(...) dropped and f(...) put in place of @v; DECLARE
-        ''' @L AS T with its INSERT INTO @L VALUES rows; dropped and ARRAY[rows]::T[] put in place
-        ''' of @L; EXEC name args to CALL name(args).
+        ''' and the N of N'..' dropped; DECLARE @v TYPE = f(...) dropped and f(...) put in place of
+        ''' @v; DECLARE @L AS T with its INSERT INTO @L VALUES rows; dropped and ARRAY[rows]::T[] put
+        ''' in place of @L; EXEC name args to CALL name(args).
         ''' </summary>
         Public Shared Function ToPostgres(pcQuery As String) As String
             Dim lcQuery = ReplaceOutsideLiterals(pcQuery, "\(NOLOCK\)|\bTOP\s+\d+\b|\bN(?=')", "")
