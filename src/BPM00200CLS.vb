@@ -22,7 +22,7 @@ Public Class BPM00200CLS
         Dim lcQuery As String
         Dim loDb As New R_Db()
         Dim loEx As New R_Exception
-        Dim lcResult As Integer
+        Dim liResult As Integer
 
         Dim loConn As Common.DbConnection
 
@@ -36,11 +36,11 @@ Public Class BPM00200CLS
                                             "  WHERE CPROPERTY_ID = '{0}' AND CTENANT_ID = '{1}' " & _
                                             " AND CTRANSACTION_STATUS <= '08'", EscapeSql(.CPROPERTY_ID), EscapeSql(.CTENANT_ID))
 
-                lcResult = loDb.SqlExecObjectQuery(Of Integer)(lcQuery, loConn, False).FirstOrDefault
+                liResult = loDb.SqlExecObjectQuery(Of Integer)(lcQuery, loConn, False).FirstOrDefault
                 ' TOP 1 1 yields 1 when any matching row exists, and FirstOrDefault yields 0 when
                 ' none does. CTRANSACTION_STATUS is compared as text, so '08' and below counts as
                 ' open only while status codes keep two digits.
-                If (lcResult = 1) Then
+                If (liResult = 1) Then
                     'Error Property dipakai di transasksi, tidak bisa didelete
                     loEx.Add(R_Utility.R_GetError(GetType(Resources_Dummy_Class), "PSDEL", Nothing, ""))
                 Else
@@ -140,7 +140,7 @@ Public Class BPM00200CLS
         Dim lcQuery As String
         Dim loDb As New R_Db()
         Dim loEx As New R_Exception
-        Dim lcResult As Integer
+        Dim liResult As Integer
         Dim liSequence As Integer
         Dim loConn As Common.DbConnection
 
@@ -152,12 +152,12 @@ Public Class BPM00200CLS
                                         "  WHERE CPROPERTY_ID = '{0}' AND CTENANT_ID = '{1}' ", EscapeSql(poNewEntity.CPROPERTY_ID), EscapeSql(poNewEntity.CTENANT_ID))
 
 
-            lcResult = loDb.SqlExecObjectQuery(Of Integer)(lcQuery, loConn, False).FirstOrDefault
+            liResult = loDb.SqlExecObjectQuery(Of Integer)(lcQuery, loConn, False).FirstOrDefault
 
             With poNewEntity
                 If poCRUDMode = eCRUDMode.AddMode Then
                     liSequence = 1
-                    If (lcResult = 1) Then
+                    If (liResult = 1) Then
                         loEx.Add(R_Utility.R_GetError(GetType(Resources_Dummy_Class), "PSADD", Nothing, ""))
                     Else
 
