@@ -99,13 +99,13 @@ Public Class BPM00200CLS
         Try
 
             loConn = loDb.GetConnection("")
-            lcQuery = String.Format("SELECT A.CPROPERTY_ID, B.CPROPERTY_NAME, " &
+            lcQuery = "SELECT A.CPROPERTY_ID, B.CPROPERTY_NAME, " &
                             "A.CTENANT_ID, A.CTENANT_NAME, A.CID_NO, A.CNPWP_NO, " &
                             "A.CTENANT_ADDRESS, A.CPHONE_NO1, A.CPHONE_NO2, A.CEMAIL_ADDRESS " &
                             ",ISNULL(A.LDISCOUNT,0) as LDISCOUNT, ISNULL(A.CDISCOUNT_NOTES,'') as CDISCOUNT_NOTES " &
                             "FROM BPM_TENANT A (NOLOCK) " &
                             "INNER JOIN BPM_PROPERTY B (NOLOCK) ON A.CPROPERTY_ID = B.CPROPERTY_ID" &
-                            " WHERE A.CPROPERTY_ID = '" + EscapeSql(poEntity.CPROPERTY_ID) + "' AND A.CTENANT_ID = '" + EscapeSql(poEntity.CTENANT_ID) + "' ")
+                            " WHERE A.CPROPERTY_ID = '" + EscapeSql(poEntity.CPROPERTY_ID) + "' AND A.CTENANT_ID = '" + EscapeSql(poEntity.CTENANT_ID) + "' "
 
             ' FirstOrDefault returns Nothing when the tenant or its property row is absent. ISNULL
             ' gives LDISCOUNT 0 and CDISCOUNT_NOTES '' when they are not set.
@@ -165,9 +165,9 @@ Public Class BPM00200CLS
                         ' even when the list is empty and then goes in with no rows.
                         If .OTENANT_PROPERTY_LIST.Count > 0 Then
 
-                            lcQuery = String.Format(" DECLARE @CTENANT_PROPERTY_LIST AS RDT_TENANT_PROPERTY_LIST " & _
+                            lcQuery = " DECLARE @CTENANT_PROPERTY_LIST AS RDT_TENANT_PROPERTY_LIST " & _
                                              " INSERT INTO @CTENANT_PROPERTY_LIST " & _
-                                             " VALUES ")
+                                             " VALUES "
 
                             For Each loData In .OTENANT_PROPERTY_LIST
                                 If loData IsNot Nothing Then
@@ -188,7 +188,7 @@ Public Class BPM00200CLS
                             lcQuery = Left(lcQuery, lcQuery.Length - 1)
                             lcQuery = lcQuery + ";"
                         Else
-                            lcQuery = String.Format(" DECLARE @CTENANT_PROPERTY_LIST AS RDT_TENANT_PROPERTY_LIST ")
+                            lcQuery = " DECLARE @CTENANT_PROPERTY_LIST AS RDT_TENANT_PROPERTY_LIST "
                         End If
 
                         lcQuery = lcQuery + String.Format("EXEC RSP_BP_MAINTAIN_TENANT '{0}', '{1}', '{2}', '{3}', '{4}', '{5}', '{6}', '{7}', '{8}', '{9}', 'ADD', @CTENANT_PROPERTY_LIST, '{10}', '{11}'", EscapeSql(.CPROPERTY_ID), EscapeSql(.CTENANT_ID), EscapeSql(.CTENANT_NAME), EscapeSql(.CID_NO), EscapeSql(.CNPWP_NO), EscapeSql(.CTENANT_ADDRESS), EscapeSql(.CPHONE_NO1), EscapeSql(.CPHONE_NO2), EscapeSql(.CEMAIL_ADDRESS), EscapeSql(.CUSER_ID), .LDISCOUNT, EscapeSql(.CDISCOUNT_NOTES))
@@ -203,9 +203,9 @@ Public Class BPM00200CLS
                     ' mode.
                     If .OTENANT_PROPERTY_LIST.Count > 0 Then
 
-                        lcQuery = String.Format(" DECLARE @CTENANT_PROPERTY_LIST AS RDT_TENANT_PROPERTY_LIST " & _
+                        lcQuery = " DECLARE @CTENANT_PROPERTY_LIST AS RDT_TENANT_PROPERTY_LIST " & _
                                          " INSERT INTO @CTENANT_PROPERTY_LIST " & _
-                                         " VALUES ")
+                                         " VALUES "
 
                         For Each loData In .OTENANT_PROPERTY_LIST
                             If loData IsNot Nothing Then
@@ -219,7 +219,7 @@ Public Class BPM00200CLS
                         lcQuery = Left(lcQuery, lcQuery.Length - 1)
                         lcQuery = lcQuery + ";"
                     Else
-                        lcQuery = String.Format(" DECLARE @CTENANT_PROPERTY_LIST AS RDT_TENANT_PROPERTY_LIST ")
+                        lcQuery = " DECLARE @CTENANT_PROPERTY_LIST AS RDT_TENANT_PROPERTY_LIST "
                     End If
 
                     lcQuery = lcQuery + String.Format("EXEC RSP_BP_MAINTAIN_TENANT '{0}', '{1}', '{2}', '{3}', '{4}', '{5}', '{6}', '{7}', '{8}', '{9}', 'EDIT', @CTENANT_PROPERTY_LIST, '{10}', '{11}'", EscapeSql(.CPROPERTY_ID), EscapeSql(.CTENANT_ID), EscapeSql(.CTENANT_NAME), EscapeSql(.CID_NO), EscapeSql(.CNPWP_NO), EscapeSql(.CTENANT_ADDRESS), EscapeSql(.CPHONE_NO1), EscapeSql(.CPHONE_NO2), EscapeSql(.CEMAIL_ADDRESS), EscapeSql(.CUSER_ID), .LDISCOUNT, EscapeSql(.CDISCOUNT_NOTES))
@@ -296,10 +296,10 @@ Public Class BPM00200CLS
         Try
             loConn = loDb.GetConnection("")
             ' Results are ordered by tenant id so the list comes back in a stable order.
-            lcQuery = String.Format("SELECT A.CTENANT_ID, A.CTENANT_NAME, A.CTENANT_ADDRESS, A.CPHONE_NO1, A.CEMAIL_ADDRESS " & _
+            lcQuery = "SELECT A.CTENANT_ID, A.CTENANT_NAME, A.CTENANT_ADDRESS, A.CPHONE_NO1, A.CEMAIL_ADDRESS " & _
                                     "FROM BPM_TENANT A (NOLOCK) " & _
                                     "WHERE A.CPROPERTY_ID = '" & EscapeSql(pcPropertyId) & "' " & _
-                                    "ORDER BY A.CTENANT_ID ASC ")
+                                    "ORDER BY A.CTENANT_ID ASC "
 
 
             loResult = loDb.SqlExecObjectQuery(Of BPM00200StreamDTO)(lcQuery, loConn, False)
@@ -334,9 +334,9 @@ Public Class BPM00200CLS
         Try
             loConn = loDb.GetConnection("")
 
-            lcQuery = String.Format("SELECT CPROPERTY_ID, CTENANT_ID, CSEQ_NO, CBUILDING_NAME, CFLOOR_NAME, CUNIT_ID," &
+            lcQuery = "SELECT CPROPERTY_ID, CTENANT_ID, CSEQ_NO, CBUILDING_NAME, CFLOOR_NAME, CUNIT_ID," &
                        "CUNIT_TYPE_NAME, CAGGREEMENT_NO, CSTRATA_STATUS, CLEASE_STATUS " &
-                       "FROM BPM_TENANT_PROPERTY (NOLOCK) WHERE CPROPERTY_ID = '" & EscapeSql(pcPropertyId) & "' AND CTENANT_ID = '" & EscapeSql(pcTenantId) & "' ")
+                       "FROM BPM_TENANT_PROPERTY (NOLOCK) WHERE CPROPERTY_ID = '" & EscapeSql(pcPropertyId) & "' AND CTENANT_ID = '" & EscapeSql(pcTenantId) & "' "
 
             loResult = loDb.SqlExecObjectQuery(Of BPM00200StreamDTO)(lcQuery, loConn, False)
 
@@ -369,8 +369,8 @@ Public Class BPM00200CLS
 
         Try
             loConn = loDb.GetConnection("")
-            lcQuery = String.Format("SELECT CPROPERTY_ID, CTENANT_ID, CDOCUMENT_TYPE, OFILE_NAME " &
-                      "FROM BPM_TENANT_DOCUMENT (NOLOCK) WHERE CPROPERTY_ID = '" & EscapeSql(pcPropertyId) & "' AND CTENANT_ID = '" & EscapeSql(pcTenantId) & "' ")
+            lcQuery = "SELECT CPROPERTY_ID, CTENANT_ID, CDOCUMENT_TYPE, OFILE_NAME " &
+                      "FROM BPM_TENANT_DOCUMENT (NOLOCK) WHERE CPROPERTY_ID = '" & EscapeSql(pcPropertyId) & "' AND CTENANT_ID = '" & EscapeSql(pcTenantId) & "' "
 
             loResult = loDb.SqlExecObjectQuery(Of BPM00200StreamDTO)(lcQuery, loConn, False)
 

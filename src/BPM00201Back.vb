@@ -94,10 +94,10 @@ Public Class BPM00201CLS
 
             ' NOLOCK reads without waiting on writers, so a row from an uncommitted save can
             ' be returned.
-            lcQuery = String.Format("SELECT CPROPERTY_ID, CTENANT_ID, CSEQ_NO, CBUILDING_NAME, CFLOOR_NAME, CUNIT_NAME, CUNIT_TYPE, CAGGREEMENT_NO, CAGGREEMENT_STATUS " + _
+            lcQuery = "SELECT CPROPERTY_ID, CTENANT_ID, CSEQ_NO, CBUILDING_NAME, CFLOOR_NAME, CUNIT_NAME, CUNIT_TYPE, CAGGREEMENT_NO, CAGGREEMENT_STATUS " + _
                         "FROM BPM_TENANT_PROPERTY A (NOLOCK) " + _
                         "WHERE A.CPROPERTY_ID = '" + EscapeSql(poEntity.CPROPERTY_ID) + "' AND A.CTENANT_ID = '" + EscapeSql(poEntity.CTENANT_ID) +
-                        "'  AND A.CSEQ_NO = '" + EscapeSql(poEntity.CSEQ_NO) + "' ")
+                        "'  AND A.CSEQ_NO = '" + EscapeSql(poEntity.CSEQ_NO) + "' "
 
 
             ' FirstOrDefault gives Nothing when no row matches, replacing the empty DTO
