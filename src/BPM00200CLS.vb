@@ -450,7 +450,7 @@ Public Class BPM00200CLS
                     Else
                         ' Create and update dates both take one database date for the company, so
                         ' the two columns always match.
-                        lcQuery = "DECLARE @DATENOW DATETIME =dbo.RFN_GET_DB_tODAY ('" + _
+                        lcQuery = "DECLARE @DATENOW DATETIME =dbo.RFN_GET_DB_TODAY ('" + _
                                         EscapeSql(poAttachFile.Key.COMPANY_ID) + _
                                         "') INSERT INTO BPM_TENANT_DOCUMENT (CPROPERTY_ID,CTENANT_ID,CDOCUMENT_TYPE,OFILE_NAME, " & _
                                         "CCREATE_BY,DCREATE_DATE, " & _
