@@ -408,9 +408,8 @@ Public Class BPM00200CLS
         loConn = loDb.GetConnection("")
         loCommand = loDb.GetCommand("", 0)
 
-        Dim loParam As Common.DbParameter = loDb.GetParameter("")
+        Dim loParam As Common.DbParameter
 
-        Dim lcCUSER_ID As String = ""
         Dim liResult As Integer
 
         Try
